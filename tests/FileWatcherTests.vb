@@ -1,0 +1,71 @@
+Public Class FileWatcherTests
+    Private ReadOnly Folder As String = NewFolder()
+    Private ReadOnly Saved As New Collections.Concurrent.BlockingCollection(Of String)
+
+    Private Function Existing(Name As String) As String
+        Dim FilePath = IO.Path.Combine(Folder, Name)
+        IO.File.WriteAllText(FilePath, "text")
+        Return FilePath
+    End Function
+
+    Private Function StartWatcher() As FileWatcher
+        Dim Watcher As New FileWatcher(New LogConfig, Folder)
+        AddHandler Watcher.FileSaved, Sub(FullName, IsSpecial) Saved.Add(FullName & "|" & IsSpecial)
+        Watcher.Add("*.*")
+        Watcher.Start()
+        Return Watcher
+    End Function
+
+    Private Function NextSaved() As String
+        Dim Item As String = Nothing
+        Saved.TryTake(Item, 5000)
+        Return Item
+    End Function
+
+    <Fact>
+    Public Sub ChangeRaisesFileSavedExceptForTempFiles()
+        Dim Temp = Existing("x.tmp")
+        Dim Report = Existing("report.txt")
+        Dim Watcher = StartWatcher()
+
+        IO.File.AppendAllText(Temp, "more")
+        IO.File.AppendAllText(Report, "more")
+
+        Assert.Equal(Report & "|False", NextSaved())
+        Watcher.Stop()
+    End Sub
+
+    <Fact>
+    Public Sub RenameOfOfficeFileToTempRaisesSpecialSave()
+        Dim Report = Existing("report.docx")
+        Dim Watcher = StartWatcher()
+
+        IO.File.Move(Report, IO.Path.Combine(Folder, "x.tmp"))
+
+        Assert.Equal(Report & "|True", NextSaved())
+        Watcher.Stop()
+    End Sub
+
+    <Fact>
+    Public Sub StopEndsEvents()
+        Dim Report = Existing("report.txt")
+        StartWatcher().Stop()
+
+        IO.File.AppendAllText(Report, "more")
+
+        Assert.False(Saved.TryTake(Nothing, 1000))
+    End Sub
+
+    <Fact>
+    Public Sub FiltersExcludeTempAndOfficeLockFiles()
+        Dim Temp As New FileWatcherFilters.TempFileFilter
+        Dim Office As New FileWatcherFilters.OfficeFileFilter
+        Dim Changed = Function(Name As String) New IO.FileSystemEventArgs(IO.WatcherChangeTypes.Changed, Folder, Name)
+
+        Assert.True(Temp.ShouldFilter(Changed("x.tmp")))
+        Assert.False(Temp.ShouldFilter(Changed("report.txt")))
+        Assert.True(Office.ShouldFilter(Changed("~$report.docx")))
+        Assert.False(Office.ShouldFilter(Changed("report.docx")))
+        Assert.False(Office.ShouldRaiseSave(New IO.RenamedEventArgs(IO.WatcherChangeTypes.Renamed, Folder, "x.tmp", "report.txt")))
+    End Sub
+End Class
