@@ -14,11 +14,11 @@ Module Example
             Console.WriteLine("{0} {1}", Files.GetCleanFilename(IO.Path.GetFileName(FilePath)), Files.GetChecksum(FilePath))
         Next
 
-        Dim FirstFile = FilePaths.First
-        Dim Contents = IO.File.ReadAllBytes(FirstFile)
-        Dim ContainerPath = Files.GetVersionedFilename(IO.Path.Combine(Folder, IO.Path.GetFileName(FirstFile) & ".container"))
+        Dim Contents = IO.File.ReadAllBytes(FilePaths.First)
+        Dim FileName = IO.Path.GetFileName(FilePaths.First)
+        Dim ContainerPath = Files.GetVersionedFilename(IO.Path.Combine(Folder, FileName & ".container"))
         Dim Container = FileContainer.Create(LogConfig, Password)
-        Container.SetFile(Contents, IO.Path.GetFileName(FirstFile))
+        Container.SetFile(Contents, FileName)
         Container.SaveAs(ContainerPath)
 
         Dim Loaded = FileContainer.Load(LogConfig, Password, ContainerPath)

@@ -3,11 +3,16 @@ Public Class FileContainerTests
     Private ReadOnly ContainerPath As String = IO.Path.Combine(NewFolder(), "report.container")
     Private ReadOnly Contents As Byte() = Text.Encoding.UTF8.GetBytes("plain report text")
 
-    <Fact>
-    Public Sub SavedContainerLoadsWithItsContents()
+    Private Function SaveReport() As FileContainer
         Dim Container = FileContainer.Create(LogConfig, "secret")
         Container.SetFile(Contents, "report.txt")
         Container.SaveAs(ContainerPath)
+        Return Container
+    End Function
+
+    <Fact>
+    Public Sub SavedContainerLoadsWithItsContents()
+        Dim Container = SaveReport()
 
         Dim Loaded = FileContainer.Load(LogConfig, "secret", ContainerPath)
 
@@ -29,9 +34,7 @@ Public Class FileContainerTests
 
     <Fact>
     Public Sub WrongPasswordFailsToLoad()
-        Dim Container = FileContainer.Create(LogConfig, "secret")
-        Container.SetFile(Contents, "report.txt")
-        Container.SaveAs(ContainerPath)
+        SaveReport()
 
         Assert.ThrowsAny(Of Security.Cryptography.CryptographicException)(Function() FileContainer.Load(LogConfig, "wrong", ContainerPath))
     End Sub

@@ -2,13 +2,6 @@ Public Class FileTests
     Private ReadOnly Files As New File(New LogConfig)
     Private ReadOnly Folder As String = NewFolder()
 
-    Private Function Touch(Name As String, Optional Text As String = "text") As String
-        Dim FilePath = IO.Path.Combine(Folder, Name)
-        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(FilePath))
-        IO.File.WriteAllText(FilePath, Text)
-        Return FilePath
-    End Function
-
     <Fact>
     Public Sub CleanFilenameDropsSeparatorsColonAndRuns()
         Assert.Equal(".repo rt.pdf", Files.GetCleanFilename("..\re:po  rt..pdf"))
@@ -22,7 +15,7 @@ Public Class FileTests
 
     <Fact>
     Public Sub ChecksumOfFileEqualsChecksumOfItsText()
-        Dim FilePath = Touch("abc.txt", "abc")
+        Dim FilePath = Touch(Folder, "abc.txt", "abc")
         Assert.Equal("BA7816BF8F01CFEA414140DE5DAE2223B00361A396177A9CB410FF61F20015AD", Files.GetChecksum(FilePath))
         Assert.Equal(Files.GetChecksumFromString("abc"), Files.GetChecksum(FilePath))
         Assert.Null(Files.GetChecksum(IO.Path.Combine(Folder, "missing.txt")))
@@ -34,8 +27,8 @@ Public Class FileTests
         Dim Report3 = IO.Path.Combine(Folder, "report~3.pdf")
         Assert.Equal(Report, Files.GetVersionedFilename(Report))
         Assert.Equal(Report3, Files.GetVersionedFilename(Report3))
-        Touch("report.pdf")
-        Touch("report~2.pdf")
+        Touch(Folder, "report.pdf")
+        Touch(Folder, "report~2.pdf")
         Assert.Equal(Report3, Files.GetVersionedFilename(Report))
     End Sub
 
@@ -47,11 +40,11 @@ Public Class FileTests
 
     <Fact>
     Public Sub RemoveFilesDeletesOnlyOldFilesWithBaseNameAndExtension()
-        Dim Old = {Touch("app1.log"), Touch("app2.txt"), Touch("other.log")}
+        Dim Old = {Touch(Folder, "app1.log"), Touch(Folder, "app2.txt"), Touch(Folder, "other.log")}
         For Each FilePath In Old
             IO.File.SetLastWriteTime(FilePath, Date.Now.AddDays(-10))
         Next
-        Dim Recent = Touch("app3.log")
+        Dim Recent = Touch(Folder, "app3.log")
 
         Assert.True(Files.RemoveFiles(Folder, 5, "app"))
 
@@ -63,7 +56,7 @@ Public Class FileTests
 
     <Fact>
     Public Sub RemoveFilesRejectsFileAndKeepTimeOutOfRange()
-        Assert.Throws(Of ArgumentException)(Function() Files.RemoveFiles(Touch("app.log"), 5, "app"))
+        Assert.Throws(Of ArgumentException)(Function() Files.RemoveFiles(Touch(Folder, "app.log"), 5, "app"))
         Assert.Throws(Of ArgumentOutOfRangeException)(Function() Files.RemoveFiles(Folder, 1001, "app"))
         Assert.Throws(Of ArgumentOutOfRangeException)(Function() Files.RemoveFiles(Folder, -1, "app"))
     End Sub
@@ -71,16 +64,16 @@ Public Class FileTests
     <Fact>
     Public Sub MoveToKeepsOrChangesTheName()
         Dim Target = IO.Directory.CreateDirectory(IO.Path.Combine(Folder, "target")).FullName
-        Files.MoveTo(Touch("a.txt"), Target)
-        Files.MoveTo(Touch("b.txt"), "c.txt", Target)
+        Files.MoveTo(Touch(Folder, "a.txt"), Target)
+        Files.MoveTo(Touch(Folder, "b.txt"), "c.txt", Target)
         Assert.Equal({"a.txt", "c.txt"}, IO.Directory.GetFiles(Target).Select(Function(FilePath) IO.Path.GetFileName(FilePath)).Order)
         Assert.Empty(IO.Directory.GetFiles(Folder))
     End Sub
 
     <Fact>
     Public Sub CopyDirectoryCopiesSubfoldersOnlyWhenAsked()
-        Dim Source = IO.Path.GetDirectoryName(Touch(IO.Path.Combine("source", "a.txt")))
-        Touch(IO.Path.Combine("source", "sub", "b.txt"))
+        Dim Source = IO.Path.GetDirectoryName(Touch(Folder, IO.Path.Combine("source", "a.txt")))
+        Touch(Folder, IO.Path.Combine("source", "sub", "b.txt"))
         Dim Flat = IO.Path.Combine(Folder, "flat")
         Dim Deep = IO.Path.Combine(Folder, "deep")
 
@@ -98,12 +91,12 @@ Public Class FileTests
         Dim Nested = IO.Path.Combine(Folder, "a", "b")
         Assert.Equal(Nested, Files.CreateDirectory(Nested))
         Assert.True(IO.Directory.Exists(Nested))
-        Assert.Equal(IO.Path.GetTempPath, Files.CreateDirectory(IO.Path.Combine(Touch("file.txt"), "sub")))
+        Assert.Equal(IO.Path.GetTempPath, Files.CreateDirectory(IO.Path.Combine(Touch(Folder, "file.txt"), "sub")))
     End Sub
 
     <Fact>
     Public Sub TestPathTellsWritableDirectories()
-        Dim FilePath = Touch("file.txt")
+        Dim FilePath = Touch(Folder, "file.txt")
         Assert.True(Files.TestPathIsWritable(Folder))
         Assert.False(Files.TestPathIsWritable(IO.Path.Combine(Folder, "missing")))
         Assert.True(Files.TestPathIsDirectory(Folder))

@@ -2,12 +2,6 @@ Public Class FileWatcherTests
     Private ReadOnly Folder As String = NewFolder()
     Private ReadOnly Saved As New Collections.Concurrent.BlockingCollection(Of String)
 
-    Private Function Existing(Name As String) As String
-        Dim FilePath = IO.Path.Combine(Folder, Name)
-        IO.File.WriteAllText(FilePath, "text")
-        Return FilePath
-    End Function
-
     Private Function StartWatcher() As FileWatcher
         Dim Watcher As New FileWatcher(New LogConfig, Folder)
         AddHandler Watcher.FileSaved, Sub(FullName, IsSpecial) Saved.Add(FullName & "|" & IsSpecial)
@@ -24,8 +18,8 @@ Public Class FileWatcherTests
 
     <Fact>
     Public Sub ChangeRaisesFileSavedExceptForTempFiles()
-        Dim Temp = Existing("x.tmp")
-        Dim Report = Existing("report.txt")
+        Dim Temp = Touch(Folder, "x.tmp")
+        Dim Report = Touch(Folder, "report.txt")
         Dim Watcher = StartWatcher()
 
         IO.File.AppendAllText(Temp, "more")
@@ -37,7 +31,7 @@ Public Class FileWatcherTests
 
     <Fact>
     Public Sub RenameOfOfficeFileToTempRaisesSpecialSave()
-        Dim Report = Existing("report.docx")
+        Dim Report = Touch(Folder, "report.docx")
         Dim Watcher = StartWatcher()
 
         IO.File.Move(Report, IO.Path.Combine(Folder, "x.tmp"))
@@ -48,7 +42,7 @@ Public Class FileWatcherTests
 
     <Fact>
     Public Sub StopEndsEvents()
-        Dim Report = Existing("report.txt")
+        Dim Report = Touch(Folder, "report.txt")
         StartWatcher().Stop()
 
         IO.File.AppendAllText(Report, "more")
