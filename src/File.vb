@@ -62,8 +62,8 @@ Public Class File
     Public Sub New(LogConfig As LogConfig)
         _LogConfig = LogConfig
         _Logger = LogConfig.GetLogger
-        _invalidFilenameChars = String.Join("", {New String(System.IO.Path.GetInvalidFileNameChars)})
-        _invalidPathChars = String.Join("", {New String(System.IO.Path.GetInvalidPathChars)})
+        _invalidFilenameChars = "[" & Regex.Escape(New String(System.IO.Path.GetInvalidFileNameChars)) & "]"
+        _invalidPathChars = "[" & Regex.Escape(New String(System.IO.Path.GetInvalidPathChars)) & "]"
     End Sub
 
 #End Region
@@ -195,7 +195,7 @@ Public Class File
                     ' When the last part parses, numbering resumes at that version; otherwise the
                     ' version is 1 and the name keeps its tildes.
                     version = Integer.Parse(parts.Last)
-                    filename = String.Join("", parts.Take(parts.Count - 1))
+                    filename = String.Join(versionSeparator, parts.Take(parts.Count - 1))
                 Catch ex As Exception
                     filename = filename
                 Finally

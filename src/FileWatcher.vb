@@ -80,12 +80,20 @@ Public Class FileWatcher
         Return Watcher
     End Function
     Private Sub HandleFileCreated(sender As Object, e As IO.FileSystemEventArgs)
-        _Files.Add(e.FullPath, New FileWatcherProperties)
+        ' Each watcher whose pattern matches raises Created, so the path may be tracked already.
+        SyncLock _Files
+            _Files.TryAdd(e.FullPath, New FileWatcherProperties)
+        End SyncLock
         _Logger.Debug("[Created] " + e.FullPath)
     End Sub
     Private Sub HandleFileChanged(sender As Object, e As IO.FileSystemEventArgs)
-        ' The path must already be tracked, either from construction or from a Created event.
-        _Files(e.FullPath).ChangedAt = DateTime.Now
+        ' A path created between construction and Start has raised no Created event and is tracked
+        ' from its first change.
+        SyncLock _Files
+            _Files.TryAdd(e.FullPath, New FileWatcherProperties)
+            _Files(e.FullPath).ChangedAt = DateTime.Now
+            _Files(e.FullPath).HasChanged = True
+        End SyncLock
         _Logger.Debug("[Changed] " + e.FullPath)
         ' A change is reported only when no filter excludes it, so writes to temp and lock files
         ' raise nothing.
@@ -94,15 +102,19 @@ Public Class FileWatcher
         End If
     End Sub
     Private Sub HandleFileDeleted(sender As Object, e As IO.FileSystemEventArgs)
-        _Files.Remove(e.FullPath)
+        SyncLock _Files
+            _Files.Remove(e.FullPath)
+        End SyncLock
         _Logger.Debug("[Removed] " + e.FullPath)
     End Sub
     Private Sub HandleFileRenamed(sender As Object, e As IO.RenamedEventArgs)
-        ' The properties move to the new key so that CreatedAt and ChangedAt survive the rename.
-        ' The old path must be tracked.
-        Dim FileProperties = _Files(e.OldFullPath)
-        _Files.Remove(e.OldFullPath)
-        _Files.Add(e.FullPath, FileProperties)
+        ' The properties move to the new key so that CreatedAt and ChangedAt survive the rename. An
+        ' untracked old path, or a second watcher's event for the same rename, moves nothing.
+        Dim FileProperties As FileWatcherProperties = Nothing
+        SyncLock _Files
+            If _Files.Remove(e.OldFullPath, FileProperties) Then _Files(e.FullPath) = FileProperties
+            _Files.TryAdd(e.FullPath, New FileWatcherProperties)
+        End SyncLock
         If _Filters.Any(Function(oFilter) oFilter.ShouldRaiseSave(e)) Then
             ' The old path is reported because it carries the office extension, while the new name
             ' is the temp file.

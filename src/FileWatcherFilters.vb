@@ -31,7 +31,7 @@ Public Class FileWatcherFilters
         Public Overrides Function ShouldRaiseSave(e As IO.RenamedEventArgs) As Boolean
             '~$*.* --> *.tmp
             Return OfficeFiles.Any(Function(Extension) e.OldName.EndsWith(Extension)) And
-                TempFiles.Any(Function(Extension) e.Name.EndsWith(Extension))
+                TempFiles.Contains(IO.Path.GetExtension(e.Name))
         End Function
     End Class
 End Class

@@ -7,5 +7,5 @@ Public Class FileWatcherProperties
     End Sub
     Public Property CreatedAt As DateTime
     Public Property ChangedAt As DateTime
-    Public ReadOnly Property HasChanged As Boolean
+    Public Property HasChanged As Boolean
 End Class

@@ -41,6 +41,31 @@ Public Class FileWatcherTests
     End Sub
 
     <Fact>
+    Public Sub FilesCreatedBeforeStartAndSeenByTwoPatternsAreTracked()
+        Dim Watcher As New FileWatcher(New LogConfig, Folder)
+        AddHandler Watcher.FileSaved, Sub(FullName, IsSpecial) Saved.Add(FullName & "|" & IsSpecial)
+        Dim Changed = Touch(Folder, "changed.txt")
+        Dim Renamed = Touch(Folder, "renamed.txt")
+        Watcher.Add("*.txt")
+        Watcher.Add("created.*")
+        Watcher.Start()
+
+        IO.File.AppendAllText(Changed, "more")
+        IO.File.Move(Renamed, IO.Path.Combine(Folder, "moved.txt"))
+        Touch(Folder, "created.txt")
+        Dim SecondPatternOnly = Touch(Folder, "created.log")
+        Dim FirstPatternOnly = Touch(Folder, "last.txt")
+
+        Dim Missing = {Changed, SecondPatternOnly, FirstPatternOnly}.Select(Function(Name) Name & "|False").ToList
+        Dim Item As String = Nothing
+        While Missing.Count > 0 AndAlso Saved.TryTake(Item, 5000)
+            Missing.Remove(Item)
+        End While
+        Assert.Empty(Missing)
+        Watcher.Stop()
+    End Sub
+
+    <Fact>
     Public Sub StopEndsEvents()
         Dim Report = Touch(Folder, "report.txt")
         StartWatcher().Stop()
@@ -61,5 +86,6 @@ Public Class FileWatcherTests
         Assert.True(Office.ShouldFilter(Changed("~$report.docx")))
         Assert.False(Office.ShouldFilter(Changed("report.docx")))
         Assert.False(Office.ShouldRaiseSave(New IO.RenamedEventArgs(IO.WatcherChangeTypes.Renamed, Folder, "x.tmp", "report.txt")))
+        Assert.False(Office.ShouldRaiseSave(New IO.RenamedEventArgs(IO.WatcherChangeTypes.Renamed, Folder, "final.docx", "report.docx")))
     End Sub
 End Class
