@@ -92,7 +92,6 @@ Public Class FileWatcher
         SyncLock _Files
             _Files.TryAdd(e.FullPath, New FileWatcherProperties)
             _Files(e.FullPath).ChangedAt = DateTime.Now
-            _Files(e.FullPath).HasChanged = True
         End SyncLock
         _Logger.Debug("[Changed] " + e.FullPath)
         ' A change is reported only when no filter excludes it, so writes to temp and lock files

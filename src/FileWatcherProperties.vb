@@ -3,9 +3,12 @@ Public Class FileWatcherProperties
         Me.CreatedAt = DateTime.Now
         ' Nothing gives DateTime.MinValue, meaning no change has been seen yet.
         Me.ChangedAt = Nothing
-        Me._HasChanged = False
     End Sub
     Public Property CreatedAt As DateTime
     Public Property ChangedAt As DateTime
-    Public Property HasChanged As Boolean
+    Public ReadOnly Property HasChanged As Boolean
+        Get
+            Return ChangedAt <> Nothing
+        End Get
+    End Property
 End Class
