@@ -2,9 +2,14 @@ Public Class FileWatcherTests
     Private ReadOnly Folder As String = NewFolder()
     Private ReadOnly Saved As New Collections.Concurrent.BlockingCollection(Of String)
 
-    Private Function StartWatcher() As FileWatcher
+    Private Function NewWatcher() As FileWatcher
         Dim Watcher As New FileWatcher(New LogConfig, Folder)
         AddHandler Watcher.FileSaved, Sub(FullName, IsSpecial) Saved.Add(FullName & "|" & IsSpecial)
+        Return Watcher
+    End Function
+
+    Private Function StartWatcher() As FileWatcher
+        Dim Watcher = NewWatcher()
         Watcher.Add("*.*")
         Watcher.Start()
         Return Watcher
@@ -42,8 +47,7 @@ Public Class FileWatcherTests
 
     <Fact>
     Public Sub FilesCreatedBeforeStartAndSeenByTwoPatternsAreTracked()
-        Dim Watcher As New FileWatcher(New LogConfig, Folder)
-        AddHandler Watcher.FileSaved, Sub(FullName, IsSpecial) Saved.Add(FullName & "|" & IsSpecial)
+        Dim Watcher = NewWatcher()
         Dim Changed = Touch(Folder, "changed.txt")
         Dim Renamed = Touch(Folder, "renamed.txt")
         Watcher.Add("*.txt")
