@@ -13,7 +13,7 @@ Public Class File
 #Region "Fields"
 
     ''' <summary>
-    ''' OnExit Logger
+    ''' Local logger
     ''' </summary>
     ''' <remarks></remarks>
     Private ReadOnly _Logger As Logger

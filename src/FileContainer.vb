@@ -238,11 +238,11 @@ Public Class FileContainer
     ''' <summary>
     ''' Convert an inner container object <see cref="FileContainerInner"/> to the correct bytes
     ''' </summary>
-    ''' <param name="Object">Container content object <see cref="FileContainerInner"/></param>
+    ''' <param name="InnerData">Container content object <see cref="FileContainerInner"/></param>
     ''' <returns>Bytes to be stored in the disk</returns>
     ''' <remarks></remarks>
-    Private Function TransformToBytes([Object] As FileContainerInner) As Byte()
-        Dim bytes As Byte() = Serialize([Object])
+    Private Function TransformToBytes(InnerData As FileContainerInner) As Byte()
+        Dim bytes As Byte() = Serialize(InnerData)
         ' Compression has to happen before encryption, because encrypted output barely compresses.
         ' TransformToObject depends on this exact order.
         Dim compressed As Byte() = _compression.Compress(bytes)
@@ -314,10 +314,10 @@ Public Class FileContainer
         Using fs As New FileStream(FilePath, FileMode.Open, FileAccess.Read, FileShare.Read, 4096)
             ' The buffer is sized from the file length. An empty file gives an empty array, and
             ' files of 2 GiB or more make CInt throw an OverflowException.
-            Dim something As Byte() = New Byte(CInt(fs.Length - 1)) {}
-            fs.Read(something, 0, CInt(fs.Length))
+            Dim bytes As Byte() = New Byte(CInt(fs.Length - 1)) {}
+            fs.Read(bytes, 0, CInt(fs.Length))
             fs.Close()
-            Return something
+            Return bytes
         End Using
     End Function
 
