@@ -177,13 +177,12 @@ Public Class File
     ''' <remarks></remarks>
     Public Function GetVersionedFilename(Destination As String) As String
         Try
-            Dim originalDestination As String = Destination
-            Dim currentDestinationFile As String = originalDestination
-            Dim destinationPath As String = Path.GetDirectoryName(originalDestination)
-            Dim extension As String = Path.GetExtension(originalDestination)
+            Dim currentDestinationFile As String = Destination
+            Dim destinationPath As String = Path.GetDirectoryName(Destination)
+            Dim extension As String = Path.GetExtension(Destination)
             Dim versionSeparator As Char = "~"c
             Dim fileVersion As Integer = 0
-            Dim filename As String = Path.GetFileNameWithoutExtension(originalDestination)
+            Dim filename As String = Path.GetFileNameWithoutExtension(Destination)
             ' Splitting on "~" detects an existing version suffix: "report~3" gives "report" and
             ' "3".
             Dim parts As List(Of String) = filename.Split(versionSeparator).ToList
@@ -197,7 +196,6 @@ Public Class File
                     version = Integer.Parse(parts.Last)
                     filename = String.Join(versionSeparator, parts.Take(parts.Count - 1))
                 Catch ex As Exception
-                    filename = filename
                 Finally
                     fileVersion = version
                 End Try
@@ -207,7 +205,7 @@ Public Class File
 
             ' The check uses the full path, but only the bare file name is cut, once. A
             ' 41-character name keeps 20 characters, because CInt rounds 20.5 to even.
-            If originalDestination.Length > MAX_FILE_PATH_LENGTH Then
+            If Destination.Length > MAX_FILE_PATH_LENGTH Then
                 'Is filename too long? In applications with 100+ documents the "version name addition" could cause a overflow
                 _Logger.Info("Filename is too long. Filename will be cut to prevent further errors.")
                 _Logger.Info("Original Filename is: {0}", filename)

@@ -246,8 +246,7 @@ Public Class FileContainer
         ' Compression has to happen before encryption, because encrypted output barely compresses.
         ' TransformToObject depends on this exact order.
         Dim compressed As Byte() = _compression.Compress(bytes)
-        Dim encrypted As Byte() = _crypto.Encrypt(compressed)
-        Return encrypted
+        Return _crypto.Encrypt(compressed)
     End Function
 
     ''' <summary>
@@ -260,8 +259,7 @@ Public Class FileContainer
         ' Must mirror TransformToBytes in reverse: decrypt, then decompress, then deserialize.
         Dim decrypted As Byte() = _crypto.Decrypt(Bytes)
         Dim decompressed As Byte() = _compression.Decompress(decrypted)
-        Dim deserialized As FileContainerInner = Deserialize(decompressed)
-        Return deserialized
+        Return Deserialize(decompressed)
     End Function
 
     ''' <summary>
